@@ -103,6 +103,33 @@ Public Class frmMain
 
     End Class
 
+    'テトロミノ座標取得: 中心以外の3マス (状態1から時計回りに回転)
+    Private Shared Function GetTetoriminoPoints(Type As Char, TurnCount As Integer) As Point()
+        Dim Points() As Point
+        Select Case Type
+            Case "I"
+                Points = {New Point(-1, 0), New Point(1, 0), New Point(2, 0)}
+            Case "O"
+                Points = {New Point(1, 0), New Point(0, 1), New Point(1, 1)}
+            Case "S"
+                Points = {New Point(1, 0), New Point(-1, 1), New Point(0, 1)}
+            Case "Z"
+                Points = {New Point(-1, 0), New Point(0, 1), New Point(1, 1)}
+            Case "J"
+                Points = {New Point(-1, -1), New Point(-1, 0), New Point(1, 0)}
+            Case "L"
+                Points = {New Point(1, -1), New Point(-1, 0), New Point(1, 0)}
+            Case Else 'T
+                Points = {New Point(0, -1), New Point(-1, 0), New Point(1, 0)}
+        End Select
+        For n As Integer = 2 To TurnCount
+            For k As Integer = 0 To 2
+                Points(k) = New Point(-Points(k).Y, Points(k).X)
+            Next
+        Next
+        Return Points
+    End Function
+
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         For i As Integer = 0 To 9
             For j As Integer = 0 To 19
@@ -119,6 +146,7 @@ Public Class frmMain
         Next i
 
         '最初のテトロミノ座標位置
+        FirstPoint = New Point(4, 1)
         NowTetorimino = New Tetorimino("O", New Point(0, 0))
     End Sub
 
