@@ -139,7 +139,8 @@ Public Class frmMain
                 ' area.
                 pbBlocks(i, j).Location = New Point(13 + 24 * i, 42 + 24 * j)
                 pbBlocks(i, j).Size = New Size(24, 24)
-                pbBlocks(i, j).ImageLocation = "image\Normal.jpg"
+                pbBlocks(i, j).WaitOnLoad = True
+                pbBlocks(i, j).ImageLocation = "image/Normal.jpg"
                 pbBlocks(i, j).Load()
                 Me.Controls.Add(pbBlocks(i, j))
             Next j
@@ -153,11 +154,11 @@ Public Class frmMain
     '描画
     Private Sub PaintTetorimino(trn As Tetorimino)
         '中心座標描画
-        pbBlocks(trn.CenterLocation.X, trn.CenterLocation.Y).ImageLocation = "image\" & trn.Type & ".jpg"
+        pbBlocks(trn.CenterLocation.X, trn.CenterLocation.Y).ImageLocation = "image/" & trn.Type & ".jpg"
         pbBlocks(trn.CenterLocation.X, trn.CenterLocation.Y).Load()
         'テトロミノ座標描画
         For Each elm As Point In trn.Points
-            pbBlocks(trn.CenterLocation.X + elm.X, trn.CenterLocation.Y + elm.Y).ImageLocation = "image\" & trn.Type & ".jpg"
+            pbBlocks(trn.CenterLocation.X + elm.X, trn.CenterLocation.Y + elm.Y).ImageLocation = "image/" & trn.Type & ".jpg"
             pbBlocks(trn.CenterLocation.X + elm.X, trn.CenterLocation.Y + elm.Y).Load()
         Next
     End Sub
@@ -165,11 +166,11 @@ Public Class frmMain
     '消去
     Private Sub EraseTetorimino(trn As Tetorimino)
         '中心座標消去
-        pbBlocks(trn.CenterLocation.X, trn.CenterLocation.Y).ImageLocation = "image\Normal.jpg"
+        pbBlocks(trn.CenterLocation.X, trn.CenterLocation.Y).ImageLocation = "image/Normal.jpg"
         pbBlocks(trn.CenterLocation.X, trn.CenterLocation.Y).Load()
         'テトロミノ座標消去
         For Each elm As Point In trn.Points
-            pbBlocks(trn.CenterLocation.X + elm.X, trn.CenterLocation.Y + elm.Y).ImageLocation = "image\Normal.jpg"
+            pbBlocks(trn.CenterLocation.X + elm.X, trn.CenterLocation.Y + elm.Y).ImageLocation = "image/Normal.jpg"
             pbBlocks(trn.CenterLocation.X + elm.X, trn.CenterLocation.Y + elm.Y).Load()
         Next
     End Sub
@@ -178,7 +179,7 @@ Public Class frmMain
     Private Sub btnGameStart_Click(sender As Object, e As EventArgs) Handles btnGameStart.Click
         For i As Integer = 0 To 9
             For j As Integer = 0 To 19
-                pbBlocks(i, j).ImageLocation = "image\Normal.jpg"
+                pbBlocks(i, j).ImageLocation = "image/Normal.jpg"
                 pbBlocks(i, j).Load()
             Next
         Next
@@ -232,7 +233,7 @@ Public Class frmMain
             End If
 
             '落下先確認
-            If pbBlocks(NowTetorimino.X + NowP.X, NowTetorimino.Y + NowP.Y + 1).ImageLocation <> "image\Normal.jpg" Then '1進めると空白でない場合
+            If pbBlocks(NowTetorimino.X + NowP.X, NowTetorimino.Y + NowP.Y + 1).ImageLocation <> "image/Normal.jpg" Then '1進めると空白でない場合
                 Dim OtherCheck As Boolean = True
                 For Each SameP As Point In tList
                     ' The cell below NowP is part of the piece when another offset sits one row
@@ -265,7 +266,7 @@ Public Class frmMain
         For j As Integer = 0 To 19
             LineCheckResult = True
             For i As Integer = 0 To 9
-                If pbBlocks(i, j).ImageLocation = "image\Normal.jpg" Then LineCheckResult = False
+                If pbBlocks(i, j).ImageLocation = "image/Normal.jpg" Then LineCheckResult = False
             Next
             If LineCheckResult = True Then LineClearList.Add(j)
         Next
@@ -276,7 +277,7 @@ Public Class frmMain
                 For j As Integer = LClInt To 1 Step -1
                     pbBlocks(i, j).ImageLocation = pbBlocks(i, j - 1).ImageLocation
                 Next
-                pbBlocks(i, 0).ImageLocation = "image\Normal.jpg"
+                pbBlocks(i, 0).ImageLocation = "image/Normal.jpg"
             Next
         Next
 
@@ -298,7 +299,7 @@ Public Class frmMain
                     Exit Sub
                 End If
                 ' A filled target cell that the piece already covers does not block the turn.
-                If pbBlocks(NowTetorimino.X + NowP.X, NowTetorimino.Y + NowP.Y).ImageLocation <> "image\Normal.jpg" Then '回転先が空白でない場合
+                If pbBlocks(NowTetorimino.X + NowP.X, NowTetorimino.Y + NowP.Y).ImageLocation <> "image/Normal.jpg" Then '回転先が空白でない場合
                     Dim OtherCheck As Boolean = True
                     For Each SameP As Point In NowTetorimino.Points
                         If NowP.X = SameP.X And NowP.Y = SameP.Y Then   'ブロック同士の断絶チェック
@@ -338,7 +339,7 @@ Public Class frmMain
                 End If
                 ' As in the drop check, a filled cell that belongs to the piece itself does not
                 ' block the move.
-                If pbBlocks(NowTetorimino.X + NowP.X + MoveX, NowTetorimino.Y + NowP.Y).ImageLocation <> "image\Normal.jpg" Then '1進めると空白でない場合
+                If pbBlocks(NowTetorimino.X + NowP.X + MoveX, NowTetorimino.Y + NowP.Y).ImageLocation <> "image/Normal.jpg" Then '1進めると空白でない場合
                     Dim OtherCheck As Boolean = True
                     For Each SameP As Point In tList
                         If NowP.X + MoveX = SameP.X And NowP.Y = SameP.Y Then   'ブロック同士の断絶チェック
