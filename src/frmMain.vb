@@ -101,6 +101,12 @@ Public Class frmMain
             _CenterLocation.Y += 1
         End Sub
 
+        '同一判定
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Dim Other As Tetorimino = TryCast(obj, Tetorimino)
+            Return Other IsNot Nothing AndAlso Other.Type = _Type AndAlso Other.CenterLocation = _CenterLocation
+        End Function
+
     End Class
 
     'テトロミノ座標取得: 中心以外の3マス (状態1から時計回りに回転)
