@@ -301,7 +301,7 @@ Public Class frmMain
             Dim tList As List(Of Point) = NowTetorimino.Points.ToList
             NowTetorimino.TurnBackTetorimino()
             For Each NowP As Point In tList
-                If NowTetorimino.X + NowP.X < 0 Or NowTetorimino.X + NowP.X > 9 Or NowTetorimino.Y + NowP.Y > 19 Then  '回転先が範囲外の場合
+                If NowTetorimino.X + NowP.X < 0 Or NowTetorimino.X + NowP.X > 9 Or NowTetorimino.Y + NowP.Y < 0 Or NowTetorimino.Y + NowP.Y > 19 Then  '回転先が範囲外の場合
                     Exit Sub
                 End If
                 ' A filled target cell that the piece already covers does not block the turn.
